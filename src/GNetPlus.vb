@@ -1092,7 +1092,7 @@ Public Class GNetPlus
     ''' <summary>
     ''' Timer gives seconds since midnight.
     ''' </summary>
-    Private m_dblLastReceivedTime As Double = Timer
+    Private m_dblLastReceivedTime As Double = Microsoft.VisualBasic.Timer
     Private m_bReSyncGNetPackage As Boolean = False
     Private m_iBusy As Integer = 0
     Private m_bGNetPlus_Cancel As Boolean = False
@@ -3789,7 +3789,7 @@ Public Class GNetPlus
                 ' midnight, hence the factor 1000. With GNetTimeout 1000, a gap of 1.2 s resets
                 ' the parser to OnReceived_None.
                 If m_bReSyncGNetPackage OrElse _
-                        Math.Abs(m_dblLastReceivedTime - Timer) * 1000 >= GNetTimeout Then
+                        Math.Abs(m_dblLastReceivedTime - Microsoft.VisualBasic.Timer) * 1000 >= GNetTimeout Then
                     m_bReSyncGNetPackage = False
                     m_iReceiveAction = OnReceivedConstants.OnReceived_None
                 End If
@@ -4049,7 +4049,7 @@ Public Class GNetPlus
                                 CommEventConstants.comEvReceive)
                     End If
                 End If
-                m_dblLastReceivedTime = Timer
+                m_dblLastReceivedTime = Microsoft.VisualBasic.Timer
                 m_iEnterDataReceived -= 1
             End If
         End With
