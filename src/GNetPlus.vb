@@ -3694,8 +3694,8 @@ Public Class GNetPlus
     End Function
 
     ''' <summary>
-    ''' Defers an event to the window's thread. The clsPostEvent object travels as an IUnknown
-    ''' pointer in LParam and is turned back into the object in m_oWinMsg_WindowProc.
+    ''' Defers an event to the window's thread. The clsPostEvent object travels as a GCHandle in
+    ''' LParam; m_oWinMsg_WindowProc turns it back into the object and frees the handle.
     ''' </summary>
     Private Sub PostEvent(ByVal iEvent As clsPostEvent.PostEventConstants, ByVal iEventParam As Integer, _
             ByRef szEventParam As String)
@@ -3704,8 +3704,8 @@ Public Class GNetPlus
         With oMsg
             .HWnd = CType(m_oWinMsg.HWnd, System.IntPtr)
             .Msg = clsWinMsg.WM_GNET_POST_EVENT
-            .LParam = Marshal.GetIUnknownForObject(New clsPostEvent(iEvent, _
-                iEventParam, szEventParam))
+            .LParam = GCHandle.ToIntPtr(GCHandle.Alloc(New clsPostEvent(iEvent, _
+                iEventParam, szEventParam)))
         End With
         m_oWinMsg.PostMessage(oMsg)
     End Sub
@@ -4078,9 +4078,10 @@ Public Class GNetPlus
             End Select
         ElseIf oMsg.Msg = clsWinMsg.WM_GNET_POST_EVENT Then
             Dim oPostEvent As clsPostEvent
-            ' LParam holds the pointer made by PostEvent. The object is recovered by its type.
-            oPostEvent = CType(Marshal.GetTypedObjectForIUnknown(oMsg.LParam, _
-                GetType(clsPostEvent)), clsPostEvent)
+            ' LParam holds the handle made by PostEvent. The object is recovered by its type.
+            Dim oHandle As GCHandle = GCHandle.FromIntPtr(oMsg.LParam)
+            oPostEvent = CType(oHandle.Target, clsPostEvent)
+            oHandle.Free()
             With oPostEvent
                 Select Case .PostEvent
                     Case clsPostEvent.PostEventConstants.OnPortEvent

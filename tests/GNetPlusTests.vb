@@ -35,4 +35,21 @@ Public Class GNetPlusTests
             Assert.Equal(GNetPlus.GNetErrorConstants.IDS_GNET_ERR_PORTCLOSE, oGNet.GNetErrorCode())
         End Using
     End Sub
+
+    ' Job 10.
+    <Fact>
+    Public Sub EventFrameRaisesOnGNetPlus()
+        Using oDevice As New PtyDevice
+            Dim oGNet As GNetPlus = oDevice.Connect()
+            Dim oEvents As New List(Of Integer)
+            AddHandler oGNet.OnGNetPlus, Sub(iEvent) oEvents.Add(iEvent)
+
+            Dim bBadCRC() As Byte = PtyDevice.Frame(0, 18, 9, 0, 0, 0)
+            bBadCRC(bBadCRC.Length - 2) = CByte(bBadCRC(bBadCRC.Length - 2) Xor &HFF)
+            oDevice.Send(bBadCRC)
+            oDevice.Send(PtyDevice.Frame(0, 18, 7, 0, 0, 0))
+            Assert.True(PtyDevice.Pump(oGNet, Function() oEvents.Count > 0))
+            Assert.Equal(New Integer() {7}, oEvents)
+        End Using
+    End Sub
 End Class

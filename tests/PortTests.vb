@@ -21,4 +21,19 @@ Public Class PortTests
             Assert.Contains("No such file", oGNet.GNetErrorCodeStr())
         End Using
     End Sub
+
+    ' Job 2.
+    <Fact>
+    Public Sub SendsAndReceivesPlainBytes()
+        Using oDevice As New PtyDevice
+            Dim oGNet As GNetPlus = oDevice.Connect()
+            Dim oEvents As New List(Of GNetPlus.CommEventConstants)
+            AddHandler oGNet.OnComm, Sub() oEvents.Add(oGNet.CommEvent)
+
+            oDevice.Send(Encoding.ASCII.GetBytes("hello"))
+            Assert.True(PtyDevice.Pump(oGNet, Function() oEvents.Count > 0))
+            Assert.Equal(GNetPlus.CommEventConstants.comEvReceive, oEvents(0))
+            Assert.Equal(Encoding.ASCII.GetBytes("hello"), oGNet.Input)
+        End Using
+    End Sub
 End Class

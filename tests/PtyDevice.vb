@@ -106,6 +106,21 @@ Public Class PtyDevice
         End SyncLock
     End Function
 
+    ''' <summary>
+    ''' Pumps messages as a program does, reading InBufferCount first since Mono never raises
+    ''' DataReceived, until fDone is true or two seconds pass.
+    ''' </summary>
+    Public Shared Function Pump(ByVal oGNet As GNetPlus, ByVal fDone As Func(Of Boolean)) As Boolean
+        Dim dtLimit As Date = Now.AddSeconds(2)
+        Do
+            Dim iCount As Integer = oGNet.InBufferCount
+            System.Windows.Forms.Application.DoEvents()
+            If fDone() Then Return True
+            Threading.Thread.Sleep(5)
+        Loop While Now < dtLimit
+        Return False
+    End Function
+
     Private Sub ReadLoop()
         Dim oRequest As List(Of Byte) = Nothing
         While Not m_bStop
