@@ -1619,7 +1619,7 @@ Public Class GNetPlus
                 With CType(m_oPortInfos.Item(i), clsPortInfo)
                     iPosition = InStr(PortFilter, .szClass)
                     If iPosition > 0 Then
-                        Dim szChar As String = Mid(PortFilter, iPosition - 1)
+                        Dim szChar As String = Mid(PortFilter, iPosition - 1, 1)
                         If szChar = ";" Then
                             bRemove = False
                         ElseIf szChar = "!" Then
@@ -2187,6 +2187,7 @@ Public Class GNetPlus
             ' RequestToSendXOnXOff in value, so the order of HandshakeConstants must stay as it
             ' is.
             m_oSerialPort.Handshake = CType(Value, Handshake)
+            m_iHandshaking = Value
         End Set
     End Property
 
@@ -2363,7 +2364,6 @@ Public Class GNetPlus
                         m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_PORTCLOSE
                         m_oLastError = Nothing
                     End If
-                    m_oRxBuffer.Clear()
                 End If
             Catch ex As Exception
                 m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_UNKNOWN
@@ -2393,11 +2393,11 @@ Public Class GNetPlus
 
     Public Property OutputTimeout() As Integer
         Get
-            Return m_oSerialPort.ReadTimeout
+            Return m_oSerialPort.WriteTimeout
         End Get
         Set(ByVal Value As Integer)
             Try
-                m_oSerialPort.ReadTimeout = Value
+                m_oSerialPort.WriteTimeout = Value
             Catch ex As Exception
                 m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_UNKNOWN
                 m_oLastError = ex
@@ -2451,10 +2451,10 @@ Public Class GNetPlus
         '// Sets and Returns the Parity-Error Replacement Character.
         '//////////////////////////////////////////////////////////////////////////////////////////////
         Get
-            Return CChar(m_oSerialPort.ParityReplace.ToString)
+            Return Chr(m_oSerialPort.ParityReplace)
         End Get
         Set(ByVal Value As Char)
-            m_oSerialPort.ParityReplace = CByte(Value.ToString)
+            m_oSerialPort.ParityReplace = CByte(Asc(Value))
         End Set
     End Property
 
@@ -2748,10 +2748,13 @@ Public Class GNetPlus
             ' Break changes raise no event.
             Case SerialPinChange.Break
             Case SerialPinChange.CDChanged
+                m_bCDHolding = m_oSerialPort.CDHolding
                 PostCommEvent(CommEventConstants.comEvCD)
             Case SerialPinChange.CtsChanged
+                m_bCTSHolding = m_oSerialPort.CtsHolding
                 PostCommEvent(CommEventConstants.comEvCTS)
             Case SerialPinChange.DsrChanged
+                m_bDSRHolding = m_oSerialPort.DsrHolding
                 PostCommEvent(CommEventConstants.comEvDSR)
             Case SerialPinChange.Ring
                 ' Ring holding toggles on each Ring change; it is not a reading of the pin.
@@ -3654,7 +3657,7 @@ Public Class GNetPlus
                         If m_tGNet.bReceived Then Exit For
                     End While
 
-                    If m_bGNetPlus_Cancel Then
+                    If m_bGNet_Cancel Then
                         Exit For
                     End If
                     If iOffset < m_iGNetRetry Then
@@ -3680,6 +3683,10 @@ Public Class GNetPlus
                     Else
                         m_tGNet.oPackage.CopyTo(bResults)
                     End If
+                ElseIf m_oSerialPort.IsOpen Then
+                    m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_TIMEOUT
+                Else
+                    m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_PORTCLOSE
                 End If
                 m_iGNetCMDMode = m_iGNetCMDMode And GNetCMDModeConstants.GNetCMD_GNet_Mask
             Else

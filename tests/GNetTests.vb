@@ -12,4 +12,18 @@ Public Class GNetTests
             Assert.Equal("CARD 1234", szEvent)
         End Using
     End Sub
+
+    ' Job 11: no answer.
+    <Fact>
+    Public Sub UnansweredCommandTimesOutAfterEveryAttempt()
+        Using oDevice As New PtyDevice
+            Dim oGNet As GNetPlus = oDevice.Connect()
+            oGNet.GNetRetry = 2
+            oGNet.GNetCancel()
+
+            Assert.Null(oGNet.SendGNetCMD("abc"))
+            Assert.Equal(GNetPlus.GNetErrorConstants.IDS_GNET_ERR_TIMEOUT, oGNet.GNetErrorCode())
+            Assert.Equal(2, oDevice.Requests.Length)
+        End Using
+    End Sub
 End Class
