@@ -2300,6 +2300,8 @@ Public Class GNetPlus
                     If m_iInputLen = 0 Then
                         m_oRxBuffer.Take(bTemp)
                     Else
+                        ' Take would size a Nothing array to the whole buffer.
+                        If m_iInputLen < m_oRxBuffer.GetSize Then ReDim bTemp(m_iInputLen - 1)
                         m_oRxBuffer.Take(bTemp, 0, m_iInputLen)
                     End If
                     oResults = bTemp

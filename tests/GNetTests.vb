@@ -26,4 +26,21 @@ Public Class GNetTests
             Assert.Equal(2, oDevice.Requests.Length)
         End Using
     End Sub
+
+    ' Job 11.
+    <Fact>
+    Public Sub SendsACommandAndChecksTheReply()
+        Using oDevice As New PtyDevice
+            Dim oGNet As GNetPlus = oDevice.Connect()
+
+            ' "ABC" sums to &HC6, "abc" to &H126.
+            oDevice.Answer(PtyDevice.Line("ABCC6"), PtyDevice.Line("ABCC7"), PtyDevice.Line("ABC12"))
+            Assert.Equal("ABC", oGNet.SendGNetCMD("abc", True, True))
+            Assert.Equal(PtyDevice.Line("abc26"), oDevice.Requests(0))
+            Assert.Null(oGNet.SendGNetCMD("abc", True, True))
+            Assert.Equal(GNetPlus.GNetErrorConstants.IDS_GNET_ERR_GNETCHKERR, oGNet.GNetErrorCode())
+            Assert.Equal("ABC12", oGNet.SendGNetCMD("abc"))
+            Assert.Equal(PtyDevice.Line("abc"), oDevice.Requests(2))
+        End Using
+    End Sub
 End Class

@@ -34,11 +34,63 @@ Public Class PortTests
             Dim oEvents As New List(Of GNetPlus.CommEventConstants)
             AddHandler oGNet.OnComm, Sub() oEvents.Add(oGNet.CommEvent)
 
+            oGNet.Output = New Byte() {&H61, &H62}
+            oGNet.Output = "cd"
+            oGNet.Output = CByte(&H65)
+            Assert.Equal(Encoding.ASCII.GetBytes("abcde"), oDevice.Received(5))
+
             oDevice.Send(Encoding.ASCII.GetBytes("hello"))
-            Assert.True(PtyDevice.Pump(oGNet, Function() oEvents.Count > 0))
+            Assert.True(PtyDevice.Pump(oGNet, Function() oEvents.Count > 0 AndAlso oGNet.InBufferCount = 5))
             Assert.Equal(GNetPlus.CommEventConstants.comEvReceive, oEvents(0))
             oGNet.OutBufferCount = 0
-            Assert.Equal(Encoding.ASCII.GetBytes("hello"), oGNet.Input)
+            oGNet.InputLen = 2
+            Assert.Equal(Encoding.ASCII.GetBytes("he"), oGNet.Input)
+            oGNet.InputMode = GNetPlus.InputModeConstants.comInputModeText
+            Assert.Equal("ll", oGNet.Input)
+            oGNet.InBufferCount = 0
+            Assert.Null(oGNet.Input)
+        End Using
+    End Sub
+
+    ' Job 3.
+    <Fact>
+    Public Sub MonitorsSeeTheTrafficOnlyWhenOn()
+        Using oDevice As New PtyDevice
+            Dim oGNet As GNetPlus = oDevice.Connect()
+            Dim oSeen As New Dictionary(Of String, List(Of Byte))
+            AddHandler oGNet.OnMonitor, _
+                Sub(iType As GNetPlus.CommMonitorTypeConstants, iEvent As GNetPlus.CommMonitorEventConstants, ByRef bBuffer() As Byte)
+                    Dim szKey As String = iType.ToString() & " " & iEvent.ToString()
+                    If Not oSeen.ContainsKey(szKey) Then oSeen(szKey) = New List(Of Byte)
+                    oSeen(szKey).AddRange(bBuffer)
+                End Sub
+            Dim bQuery() As Byte = PtyDevice.Frame(0, 1), bReply() As Byte = PtyDevice.Ack(0, &H41)
+            Dim bCommand() As Byte = PtyDevice.Line("abc"), bAnswer() As Byte = PtyDevice.Line("ABC")
+
+            oGNet.CommMonitorType = GNetPlus.CommMonitorTypeConstants.comMonitorRAW Or _
+                GNetPlus.CommMonitorTypeConstants.comMonitorGNetPlus
+            oDevice.Answer(bReply)
+            Assert.True(oGNet.Query(1))
+            Assert.Equal(4, oSeen.Count)
+            Assert.Equal(bQuery, oSeen("comMonitorRAW comEvOutput"))
+            Assert.Equal(bQuery, oSeen("comMonitorGNetPlus comEvOutput"))
+            Assert.Equal(bReply, oSeen("comMonitorRAW comEvInput"))
+            Assert.Equal(bReply, oSeen("comMonitorGNetPlus comEvInput"))
+
+            oSeen.Clear()
+            oGNet.CommMonitorType = GNetPlus.CommMonitorTypeConstants.comMonitorGNet
+            oDevice.Answer(bAnswer)
+            Assert.Equal("ABC", oGNet.SendGNetCMD("abc"))
+            Assert.Equal(2, oSeen.Count)
+            Assert.Equal(bCommand, oSeen("comMonitorGNet comEvOutput"))
+            Assert.Equal(bAnswer, oSeen("comMonitorGNet comEvInput"))
+
+            oSeen.Clear()
+            oGNet.CommMonitorType = GNetPlus.CommMonitorTypeConstants.comMonitorNone
+            oDevice.Answer(bReply, bAnswer)
+            Assert.True(oGNet.Query(1))
+            Assert.Equal("ABC", oGNet.SendGNetCMD("abc"))
+            Assert.Empty(oSeen)
         End Using
     End Sub
 End Class
