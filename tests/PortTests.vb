@@ -18,6 +18,11 @@ Public Class PortTests
             oGNet.PortOpen = False
             Assert.False(oGNet.PortOpen)
 
+            oGNet.CommPort = 5
+            Assert.Equal("COM5", oGNet.PortName)
+            oGNet.PortName = "COM3:"
+            Assert.Equal(3S, oGNet.CommPort)
+
             oGNet.PortName = oDevice.PortName & "-missing"
             oGNet.PortOpen = True
             Assert.False(oGNet.PortOpen)
