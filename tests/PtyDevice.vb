@@ -1,14 +1,14 @@
 ''' <summary>
 ''' Plays the device at the far end of a pseudo-terminal pair made by socat; PortName is the end the
 ''' library opens. Every byte it reads is kept in Received. Each request (a GNetPlus frame from SOH,
-''' a GNet line from STX to CR) is kept in Requests and answered with the next entry of Answers; an
-''' entry of Nothing, or none, answers with silence.
+''' a GNet line from STX to CR) is kept in Requests and answered with the next answer that a test
+''' gave to Answer; with none left, it stays silent.
 ''' </summary>
 Public Class PtyDevice
     Implements IDisposable
 
     Public ReadOnly PortName As String
-    Public ReadOnly Answers As New Concurrent.ConcurrentQueue(Of Byte())
+    Private ReadOnly m_oAnswers As New Concurrent.ConcurrentQueue(Of Byte())
     Private ReadOnly m_szFolder As String
     Private ReadOnly m_oSocat As Process
     Private ReadOnly m_oPort As SerialPort
@@ -76,7 +76,7 @@ Public Class PtyDevice
 
     Public Sub Answer(ParamArray bAnswers()() As Byte)
         For Each bAnswer As Byte() In bAnswers
-            Answers.Enqueue(bAnswer)
+            m_oAnswers.Enqueue(bAnswer)
         Next
     End Sub
 
@@ -146,7 +146,7 @@ Public Class PtyDevice
                     End SyncLock
                     oRequest = Nothing
                     Dim bAnswer() As Byte = Nothing
-                    If Answers.TryDequeue(bAnswer) AndAlso bAnswer IsNot Nothing Then Send(bAnswer)
+                    If m_oAnswers.TryDequeue(bAnswer) Then Send(bAnswer)
                 End If
             End If
         End While
