@@ -11,7 +11,7 @@ dotnet build stubs/GNetDevice/GNetDevice.vbproj -v q -nologo
 dotnet build examples/GNetPlusExample/GNetPlusExample.vbproj -v q -nologo
 case "${1:-test}" in
     test)
-        xvfb-run -a dotnet test tests/CYTERENNF.Tests.vbproj
+        xvfb-run -a -s -noreset dotnet test tests/CYTERENNF.Tests.vbproj
         ;;
     example)
         line=$(mktemp -d)
@@ -23,7 +23,7 @@ case "${1:-test}" in
         device_pid=$!
         sleep 1
         echo "Device end: $line/B (write an event frame there while the example waits)"
-        xvfb-run -a mono examples/GNetPlusExample/bin/Debug/net48/GNetPlusExample.exe "$line/A"
+        xvfb-run -a -s -noreset mono examples/GNetPlusExample/bin/Debug/net48/GNetPlusExample.exe "$line/A"
         ;;
     *)
         echo "usage: ./run.sh [test|example]" >&2
