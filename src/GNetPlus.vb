@@ -1420,11 +1420,12 @@ Public Class GNetPlus
                                 Next
                                 If Not bInserted Then
                                     ' Add port to collection
-                                    m_oPortInfos.Add(oPortInfo, , i)
+                                    m_oPortInfos.Add(oPortInfo)
                                 End If
                                 oPortInfo = Nothing
                             End If
                         Next
+                        If Not oRegKey Is Nothing Then oRegKey.Close()
                     Next
                     szServices = Nothing
 
@@ -1508,7 +1509,7 @@ Public Class GNetPlus
                                     szService = szClass
                                 End If
                             End If
-                            If szService IsNot Nothing OrElse StrComp(szService, "USB", CompareMethod.Text) <> 0 Then
+                            If szService IsNot Nothing AndAlso StrComp(szService, "USB", CompareMethod.Text) <> 0 Then
 
                                 iSlash = InStr(szHardwareKey, "\")
                                 szSubChild = Nothing
@@ -1572,7 +1573,7 @@ Public Class GNetPlus
                             Next
                             If Not bInserted Then
                                 ' Add port to collection
-                                m_oPortInfos.Add(oPortInfo, , iPortStart)
+                                m_oPortInfos.Add(oPortInfo)
                             End If
                             oPortInfo = Nothing
                         End If
@@ -1694,9 +1695,7 @@ Public Class GNetPlus
         Dim sResults As String = Nothing
 
         If Index = 0 Then
-            If Not m_bSkipListPorts Then
-                NumOfPorts(PortFilter)
-            End If
+            NumOfPorts(PortFilter)
             m_bSkipListPorts = False
         End If
         Try
@@ -3548,14 +3547,14 @@ Public Class GNetPlus
             ' PostEvent kind 1 is OnPortEvent. Its parameter is 1 for comEvPlugin, 2 for
             ' comEvRemoveClosed and 0 for comEvRemove.
             If iAction = clsWinMsg.DeviceChangeConstants.DBT_DEVICEARRIVAL Then
-                PostEvent(1, 1, Format("COM0", szPortDevice))
+                PostEvent(1, 1, Format(iPortNumber, "COM0"))
             ElseIf iAction = clsWinMsg.DeviceChangeConstants.DBT_DEVICEREMOVECOMPLETE Then
                 ' Removing the open port closes it first and reports comEvRemoveClosed.
                 If PortOpen And CommPort = CShort(iPortNumber) Then
                     PortOpen = False
-                    PostEvent(1, 2, Format("COM0", szPortDevice))
+                    PostEvent(1, 2, Format(iPortNumber, "COM0"))
                 Else
-                    PostEvent(1, 0, Format("COM0", szPortDevice))
+                    PostEvent(1, 0, Format(iPortNumber, "COM0"))
                 End If
             End If
         End If
@@ -3748,6 +3747,9 @@ Public Class GNetPlus
         ' so the stream is never parsed from two places on the stack.
         If m_bIsOnDataReceived Then Exit Sub
         m_bIsOnDataReceived = True
+        ' Finally clears both entry marks even when a handler (OnMonitor) throws; else no later
+        ' data would be parsed.
+        Try
         Dim iCacheSize As Integer
         Dim bIsRxOver As Boolean = False
         ' The local input buffer may grow to at least 4096 bytes even when InBufferSize is
@@ -4062,7 +4064,10 @@ Public Class GNetPlus
                 m_iEnterDataReceived -= 1
             End If
         End With
-        m_bIsOnDataReceived = False
+        Finally
+            m_iEnterDataReceived = 0
+            m_bIsOnDataReceived = False
+        End Try
     End Sub
 
     ''' <summary>

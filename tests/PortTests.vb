@@ -96,6 +96,18 @@ Public Class PortTests
             Assert.True(oGNet.Query(1))
             Assert.Equal("ABC", oGNet.SendGNetCMD("abc"))
             Assert.Empty(oSeen)
+
+            ' A handler that throws once must not stop all later input from being parsed.
+            Dim bThrow As Boolean = True
+            AddHandler oGNet.OnMonitor, _
+                Sub(iType As GNetPlus.CommMonitorTypeConstants, iEvent As GNetPlus.CommMonitorEventConstants, ByRef bBuffer() As Byte)
+                    If bThrow Then bThrow = False : Throw New InvalidOperationException()
+                End Sub
+            oGNet.CommMonitorType = GNetPlus.CommMonitorTypeConstants.comMonitorRAW
+            oDevice.Send(Encoding.ASCII.GetBytes("x"))
+            Assert.True(PtyDevice.Pump(oGNet, Function() Not bThrow))
+            oDevice.Send(Encoding.ASCII.GetBytes("hello"))
+            Assert.True(PtyDevice.Pump(oGNet, Function() oGNet.InBufferCount = 5))
         End Using
     End Sub
 End Class
