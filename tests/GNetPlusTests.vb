@@ -1,5 +1,4 @@
 Public Class GNetPlusTests
-    ' Job 4.
     <Fact>
     Public Sub QuerySendsAFrameAndReadsTheReply()
         Using oDevice As New PtyDevice
@@ -48,7 +47,6 @@ Public Class GNetPlusTests
         End Using
     End Sub
 
-    ' Job 10.
     <Fact>
     Public Sub EventFrameRaisesOnGNetPlus()
         Using oDevice As New PtyDevice
@@ -65,7 +63,6 @@ Public Class GNetPlusTests
         End Using
     End Sub
 
-    ' Job 5.
     <Fact>
     Public Sub PollingFindsAndAddressesTheDevice()
         Using oDevice As New PtyDevice
@@ -91,7 +88,6 @@ Public Class GNetPlusTests
         End Using
     End Sub
 
-    ' Job 6.
     <Fact>
     Public Sub SetsAndReadsTheDeviceClock()
         Using oDevice As New PtyDevice
@@ -112,7 +108,6 @@ Public Class GNetPlusTests
         End Using
     End Sub
 
-    ' Job 7.
     <Fact>
     Public Sub WritesAndReadsRegistersInChunks()
         Using oDevice As New PtyDevice
@@ -158,7 +153,6 @@ Public Class GNetPlusTests
         End Using
     End Sub
 
-    ' Job 8.
     <Fact>
     Public Sub AddsCountsAndReadsRecords()
         Using oDevice As New PtyDevice
@@ -191,7 +185,6 @@ Public Class GNetPlusTests
         End Using
     End Sub
 
-    ' Job 9.
     <Fact>
     Public Sub ResetAndISPReportTheAnswer()
         Using oDevice As New PtyDevice
@@ -206,7 +199,6 @@ Public Class GNetPlusTests
         End Using
     End Sub
 
-    ' Job 15.
     <Fact>
     Public Sub SwapsByteOrder()
         Dim oGNet As New GNetPlus

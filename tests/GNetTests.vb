@@ -1,5 +1,4 @@
 Public Class GNetTests
-    ' Job 11.
     <Fact>
     Public Sub UnsolicitedLineRaisesOnGNetEvent()
         Using oDevice As New PtyDevice
@@ -13,7 +12,6 @@ Public Class GNetTests
         End Using
     End Sub
 
-    ' Job 11: no answer.
     <Fact>
     Public Sub UnansweredCommandTimesOutAfterEveryAttempt()
         Using oDevice As New PtyDevice
@@ -27,7 +25,6 @@ Public Class GNetTests
         End Using
     End Sub
 
-    ' Job 11.
     <Fact>
     Public Sub SendsACommandAndChecksTheReply()
         Using oDevice As New PtyDevice

@@ -1,7 +1,6 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class PortTests
-    ' Job 1.
     <Fact>
     Public Sub OpensAndConfiguresThePort()
         Using oDevice As New PtyDevice
@@ -31,7 +30,6 @@ Public Class PortTests
         End Using
     End Sub
 
-    ' Job 2.
     <Fact>
     Public Sub SendsAndReceivesPlainBytes()
         Using oDevice As New PtyDevice
@@ -57,7 +55,6 @@ Public Class PortTests
         End Using
     End Sub
 
-    ' Job 3.
     <Fact>
     Public Sub MonitorsSeeTheTrafficOnlyWhenOn()
         Using oDevice As New PtyDevice
