@@ -7,7 +7,7 @@ Imports Microsoft.VisualBasic.CompilerServices
 <System.Diagnostics.DebuggerNonUserCodeAttribute()> _
 Public Class GNetPlus
 #Region "Private Constants"
-    Private Const GNETPLUS_DEFALUT_PACKAGE_SIZE = 128
+    Private Const GNETPLUS_DEFAULT_PACKAGE_SIZE = 128
 
     Private Const GNet_SOH As Byte = 1 'GNet and GNetPlus Start Character
     Private Const GNet_STX As Byte = 2 'GNet Command 
@@ -1102,8 +1102,8 @@ Public Class GNetPlus
     ''' The user's chunk size. GetRegister and SetRegister use the smaller of this and the device
     ''' limit below.
     ''' </summary>
-    Private m_iGNetPlusBufferSize As Integer = GNETPLUS_DEFALUT_PACKAGE_SIZE
-    Private m_iMaxGNetPlusBufferSize As Integer = GNETPLUS_DEFALUT_PACKAGE_SIZE
+    Private m_iGNetPlusBufferSize As Integer = GNETPLUS_DEFAULT_PACKAGE_SIZE
+    Private m_iMaxGNetPlusBufferSize As Integer = GNETPLUS_DEFAULT_PACKAGE_SIZE
     Private m_iCommMonitorType As CommMonitorTypeConstants = CommMonitorTypeConstants.comMonitorNone
     Private m_bIsPortOpen As Boolean
 #End Region
@@ -1142,18 +1142,18 @@ Public Class GNetPlus
     ''' and disposes it. If no field by that name exists nothing happens, and every error is
     ''' ignored.
     ''' </summary>
-    Private Sub TerminalSerialPort(ByRef oSerialPort As SerialPort)
+    Private Sub TerminateSerialPort(ByRef oSerialPort As SerialPort)
         On Error Resume Next
-        Dim oTmpStatusLine As System.Reflection.FieldInfo = oSerialPort.GetType().GetField("internalSerialStream", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
-        If Not oTmpStatusLine Is Nothing Then
-            Dim oTmpSerialPort As Object = oTmpStatusLine.GetValue(oSerialPort)
-            If Not oTmpSerialPort Is Nothing Then
-                With oTmpSerialPort
+        Dim oStreamField As System.Reflection.FieldInfo = oSerialPort.GetType().GetField("internalSerialStream", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
+        If Not oStreamField Is Nothing Then
+            Dim oSerialStream As Object = oStreamField.GetValue(oSerialPort)
+            If Not oSerialStream Is Nothing Then
+                With oSerialStream
                     .Flush()
                     .Close()
                     .Dispose()
                 End With
-                oTmpStatusLine.SetValue(oSerialPort, Nothing)
+                oStreamField.SetValue(oSerialPort, Nothing)
             End If
         End If
     End Sub
@@ -1175,7 +1175,7 @@ Public Class GNetPlus
         Dim i As Integer
         Dim iPortNumber As Integer
         Dim bInserted As Boolean
-        Dim bExlcude As Boolean
+        Dim bExclude As Boolean
         Dim bIsComPort As Boolean
         Dim oRegKey As Microsoft.Win32.RegistryKey = Nothing
         Dim oSubKey As Microsoft.Win32.RegistryKey = Nothing
@@ -1189,7 +1189,7 @@ Public Class GNetPlus
         Dim iSlash As Integer
         Dim iDash As Integer
         Dim iSharp As Integer
-        Dim iAmpersand As Integer
+        Dim iSemicolon As Integer
         Dim szSubChild As String
         Dim szChildName As String
         Dim szUSB As String
@@ -1203,7 +1203,7 @@ Public Class GNetPlus
             '// Supported Only NT(Win2K/XP/2003)
             Select Case Environment.OSVersion.Platform
                 Case PlatformID.Win32NT
-                    Dim oUSBRoot As New List(Of String)
+                    Dim oHardwareKeys As New List(Of String)
 
                     ' A service may have an Enum key holding Count and values "0", "1", … that
                     ' name device instance paths under Enum.
@@ -1237,17 +1237,17 @@ Public Class GNetPlus
                             If Not oSubKey Is Nothing Then
                                 oSubKey = Nothing
                             End If
-                            ' oUSBRoot records instance paths already seen, so a device listed by
-                            ' several services is examined once. A repeat leaves oSubKey Nothing
-                            ' and is skipped.
-                            If Not oUSBRoot.Count = 0 Then
-                                If oUSBRoot.IndexOf(szHardwareKey) = -1 Then
-                                    oUSBRoot.Add(szHardwareKey)
+                            ' oHardwareKeys records instance paths already seen, so a device
+                            ' listed by several services is examined once. A repeat leaves oSubKey
+                            ' Nothing and is skipped.
+                            If Not oHardwareKeys.Count = 0 Then
+                                If oHardwareKeys.IndexOf(szHardwareKey) = -1 Then
+                                    oHardwareKeys.Add(szHardwareKey)
                                     oSubKey = Microsoft.Win32.Registry.LocalMachine _
                                     .OpenSubKey("SYSTEM\CurrentControlSet\Enum\" + szHardwareKey)
                                 End If
                             Else
-                                oUSBRoot.Add(szHardwareKey)
+                                oHardwareKeys.Add(szHardwareKey)
                                 oSubKey = Microsoft.Win32.Registry.LocalMachine _
                                     .OpenSubKey("SYSTEM\CurrentControlSet\Enum\" + szHardwareKey)
                             End If
@@ -1264,11 +1264,11 @@ Public Class GNetPlus
                                     OrElse InStr(CStr(oSubKey.GetValue("Class")), "Ports", CompareMethod.Text) > 0 Then
                                         szMfg = CType(oSubKey.GetValue("Mfg"), String)
                                         If Environment.OSVersion.Version.Major = 6 Then 'Windows Vista or Later
-                                            iAmpersand = InStr(szMfg, ";")
+                                            iSemicolon = InStr(szMfg, ";")
                                             ' An indirect string of the form "@file,…;Text" keeps
                                             ' only the part after the first ";".
-                                            If iAmpersand > 0 AndAlso Left(szMfg, 1) = "@" Then
-                                                szMfg = Mid(szMfg, iAmpersand + 1)
+                                            If iSemicolon > 0 AndAlso Left(szMfg, 1) = "@" Then
+                                                szMfg = Mid(szMfg, iSemicolon + 1)
                                             End If
                                         End If
                                         ' HardwareID is a multi-string; its parts are joined with
@@ -1323,7 +1323,7 @@ Public Class GNetPlus
                                     Else
                                         iSubCount = 0
                                     End If
-                                    bExlcude = False
+                                    bExclude = False
                                     szChildName = Nothing
                                     ' Searches that class's own Enum list for a parent device.
                                     ' When one is found, its bus name is put in front, turning
@@ -1340,7 +1340,7 @@ Public Class GNetPlus
                                             ' there, after splitting at the first backslash and at
                                             ' a first "&" that comes before it.
                                             If InStr(szHardwareKey, szSubChild, CompareMethod.Text) > 0 Then
-                                                bExlcude = True
+                                                bExclude = True
                                             Else
                                                 iDash = InStr(szSubChild, "\")
                                                 iSharp = InStr(szSubChild, "&")
@@ -1356,10 +1356,10 @@ Public Class GNetPlus
                                                 End If
                                                 Dim oFilter() As String = Split(szSubChild, vbNullChar)
                                                 If oFilter.Length > 0 Then
-                                                    bExlcude = True
+                                                    bExclude = True
                                                     For iSharp = 0 To oFilter.Length - 1
                                                         If InStr(szHardwareKey, oFilter(iSharp), CompareMethod.Text) = 0 Then
-                                                            bExlcude = False
+                                                            bExclude = False
                                                             Exit For
                                                         End If
                                                     Next
@@ -1367,7 +1367,7 @@ Public Class GNetPlus
                                                 oFilter = Nothing
                                             End If
                                         End If
-                                        If bExlcude AndAlso (szChildName.Length > 0) Then
+                                        If bExclude AndAlso (szChildName.Length > 0) Then
                                             If szChildName = szService Then
 
                                             Else
@@ -2011,27 +2011,27 @@ Public Class GNetPlus
     End Function
 
     Public Function SwapValue(ByVal Value As Integer) As Integer
-        Dim lResults As Integer = 0
+        Dim iResults As Integer = 0
         Dim i As Integer
 
         For i = 0 To 3
-            lResults <<= 8
-            lResults = lResults Or (Value And &HFF)
+            iResults <<= 8
+            iResults = iResults Or (Value And &HFF)
             Value >>= 8
         Next
-        Return lResults
+        Return iResults
     End Function
 
     Public Function SwapValue(ByVal Value As Short) As Short
-        Dim lResults As Short = 0
+        Dim sResults As Short = 0
         Dim i As Integer
 
         For i = 0 To 1
-            lResults <<= 8
-            lResults = lResults Or (Value And &HFF)
+            sResults <<= 8
+            sResults = sResults Or (Value And &HFF)
             Value >>= 8
         Next
-        Return lResults
+        Return sResults
     End Function
 
     Public Property CommMonitorType() As CommMonitorTypeConstants
@@ -2090,11 +2090,11 @@ Public Class GNetPlus
         '//////////////////////////////////////////////////////////////////////////////////////////////
         Get
             Dim sResults As Short = -1
-            Dim sHost As String = m_oSerialPort.PortName
+            Dim szPortName As String = m_oSerialPort.PortName
 
-            If sHost.Substring(0, 3) = "COM" Then
-                sHost = sHost.Replace(":", "")
-                sResults = Convert.ToInt16(sHost.Substring(3))
+            If szPortName.Substring(0, 3) = "COM" Then
+                szPortName = szPortName.Replace(":", "")
+                sResults = Convert.ToInt16(szPortName.Substring(3))
             End If
 
             Return sResults
@@ -2480,7 +2480,7 @@ Public Class GNetPlus
                     Thread.Sleep(150)
                     m_bIsPortOpen = False
                 ElseIf m_bIsPortOpen Then
-                    TerminalSerialPort(m_oSerialPort)
+                    TerminateSerialPort(m_oSerialPort)
                     m_bIsPortOpen = False
                 End If
                 ' All buffers and parser state start over, whether the port is opening or closing.
@@ -2793,7 +2793,7 @@ Public Class GNetPlus
                 Case 1 To 255
                     m_iGNetPlusBufferSize = value
                 Case Else
-                    m_iGNetPlusBufferSize = GNETPLUS_DEFALUT_PACKAGE_SIZE
+                    m_iGNetPlusBufferSize = GNETPLUS_DEFAULT_PACKAGE_SIZE
             End Select
         End Set
     End Property
@@ -2854,7 +2854,7 @@ Public Class GNetPlus
      Optional ByVal iLength As Integer = -1, _
      Optional ByVal iStart As Integer = 0) As Boolean
         Dim iErrorCode As Integer
-        Dim iOffset As Integer
+        Dim iAttempt As Integer
         Dim bQuery() As Byte
         Dim bSend() As Byte
         Dim bResults As Boolean = False
@@ -2914,7 +2914,7 @@ Public Class GNetPlus
                 Dim iLastTimeout As Integer
                 Dim iCheckTimeout As Integer
                 Dim iSize As Integer
-                For iOffset = 1 To m_iGNetRetry
+                For iAttempt = 1 To m_iGNetRetry
                     m_tGNetPlus.bReceived = False
                     ' Tells OnDataReceive to drop any partly parsed frame, so leftovers from an
                     ' earlier reply or timeout cannot join this one.
@@ -2984,7 +2984,7 @@ Public Class GNetPlus
 
                     If m_bGNetPlus_Cancel Then Exit For
                     ' A 50 ms pause between attempts, none after the last.
-                    If iOffset < m_iGNetRetry Then
+                    If iAttempt < m_iGNetRetry Then
                         Thread.Sleep(50)
                     End If
                 Next
@@ -3045,7 +3045,7 @@ Public Class GNetPlus
     ''' Turns a failed copy into IDS_GNET_ERR_LOSTBYTE when no other error is recorded and the last
     ''' copy from the received frame package ran short. It returns bResult unchanged.
     ''' </summary>
-    Private Function m_bCheckLostByte(ByVal bResult As Boolean) As Boolean
+    Private Function CheckLostByte(ByVal bResult As Boolean) As Boolean
         If (bResult = False) And _
         (m_iGNetErrorCode = GNetErrorConstants.IDS_MF_ERR_OK) And _
         (m_tGNetPlus.oPackage.LostByte = True) Then
@@ -3059,25 +3059,25 @@ Public Class GNetPlus
     ''' start of the reply data.
     ''' </summary>
     Public Function GetReplyValue(ByRef Value As Byte) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValue(ByRef Value() As Byte, _
             Optional ByVal iLength As Integer = -1, _
             Optional ByVal iStart As Integer = 0) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value, iStart, iLength))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value, iStart, iLength))
     End Function
 
     Public Function GetReplyValue(ByRef Value As Short) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValue(ByRef Value As Integer) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValue(ByRef Value As String) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValueSize() As Integer
@@ -3099,7 +3099,7 @@ Public Class GNetPlus
             sResults = 0
             ' With fewer than two data bytes the missing byte reads as 0 and the lost-byte error
             ' is recorded.
-            m_bCheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(sResults))
+            CheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(sResults))
             If m_oGNetPlusReply.GetSize() > 1 Then
                 ReDim bGNetPlusData(1)
                 m_oGNetPlusReply.CopyTo(bGNetPlusData)
@@ -3108,10 +3108,10 @@ Public Class GNetPlus
                 m_iMaxGNetPlusBufferSize = bGNetPlusData(1)
                 If m_iMaxGNetPlusBufferSize = 0 Then
                     '// MCU的BUFFER最高有255個BYTE
-                    m_iMaxGNetPlusBufferSize = GNETPLUS_DEFALUT_PACKAGE_SIZE
+                    m_iMaxGNetPlusBufferSize = GNETPLUS_DEFAULT_PACKAGE_SIZE
                 End If
             Else
-                m_iMaxGNetPlusBufferSize = GNETPLUS_DEFALUT_PACKAGE_SIZE
+                m_iMaxGNetPlusBufferSize = GNETPLUS_DEFAULT_PACKAGE_SIZE
             End If
         Else
             m_bCurAddr = bCurrentAddr
@@ -3121,7 +3121,7 @@ Public Class GNetPlus
 
     Public Function GetVersion() As String
         Dim szVersion As String = Nothing
-        Dim i As Char
+        Dim cLast As Char
         If Query(&H1) Then
             m_tGNetPlus.oPackage.GNetCopyTo(szVersion)
             ' Appending Nothing turns a Nothing result into "", so the Length test below never
@@ -3129,9 +3129,9 @@ Public Class GNetPlus
             szVersion += CType(Nothing, String)
             Try
                 If szVersion.Length > 0 Then
-                    i = CType(szVersion.Substring(szVersion.Length - 1, 1), Char)
+                    cLast = CType(szVersion.Substring(szVersion.Length - 1, 1), Char)
                     ' Only one trailing NUL from the device is removed.
-                    If i = Chr(0) Then
+                    If cLast = Chr(0) Then
                         szVersion = szVersion.Remove(szVersion.Length - 1, 1)
                     End If
                 End If
@@ -3172,7 +3172,7 @@ Public Class GNetPlus
         If Query(&H8) = True Then
             Dim bTime() As Byte
             ReDim bTime(GNETTIME_YEAR)
-            If m_bCheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(bTime)) Then
+            If CheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(bTime)) Then
                 ' Hex of a BCD byte prints its decimal digits, e.g. &H59 gives "59". Adding &H2000
                 ' to the year byte puts the digits "20" in front. The text is parsed with the
                 ' current culture.
@@ -3225,7 +3225,7 @@ Public Class GNetPlus
         ' The typed overloads read 1, 2, 4 or 8 bytes into the reply buffer only and convert them
         ' in machine byte order.
         If GetRegister(iAddr, CType(Nothing, Byte()), 1, 0) Then
-            bResults = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            bResults = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
 
         Return bResults
@@ -3235,7 +3235,7 @@ Public Class GNetPlus
         Dim bResults As Boolean = False
 
         If GetRegister(iAddr, CType(Nothing, Byte()), 2, 0) Then
-            bResults = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            bResults = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
 
         Return bResults
@@ -3245,7 +3245,7 @@ Public Class GNetPlus
         Dim bResults As Boolean = False
 
         If GetRegister(iAddr, CType(Nothing, Byte()), 4, 0) Then
-            bResults = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            bResults = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
 
         Return bResults
@@ -3255,7 +3255,7 @@ Public Class GNetPlus
         Dim bResults As Boolean = False
 
         If GetRegister(iAddr, CType(Nothing, Byte()), 8, 0) Then
-            bResults = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            bResults = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
 
         Return bResults
@@ -3269,7 +3269,7 @@ Public Class GNetPlus
         ' and fails.
         If Value Is Nothing Then iLen = 0 Else iLen = Value.Length
         If GetRegister(iAddr, CType(Nothing, Byte()), iLen, 0) Then
-            bResults = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            bResults = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
 
         Return bResults
@@ -3280,7 +3280,7 @@ Public Class GNetPlus
         Dim bResults As Boolean = False
 
         If GetRegister(iAddr, CType(Nothing, Byte()), iLength, 0) Then
-            bResults = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            bResults = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
 
         Return bResults
@@ -3302,7 +3302,7 @@ Public Class GNetPlus
         Dim j As Integer
         Dim i As Integer
         Dim k As Integer
-        Dim iSize As Integer
+        Dim iAddress As Integer
 
         If iRegLen = -1 And Not Value Is Nothing Then
             iRegLen = Value.Length
@@ -3322,14 +3322,14 @@ Public Class GNetPlus
                 ' Each request is 3 bytes: start address high, start address low, byte count. The
                 ' address is kept to 16 bits. For 300 bytes in chunks of 128, the requests are at
                 ' iAddr, iAddr+128 and iAddr+256, for 128, 128 and 44 bytes.
-                iSize = iAddr + i
-                bSend(0) = CType((iSize >> 8) And &HFF, Byte)
-                bSend(1) = CType(iSize And &HFF, Byte)
+                iAddress = iAddr + i
+                bSend(0) = CType((iAddress >> 8) And &HFF, Byte)
+                bSend(1) = CType(iAddress And &HFF, Byte)
                 bSend(2) = CType(k And &HFF, Byte)
                 If Query(&H9, bSend) Then
                     ' Each chunk's data goes straight into oCache's array at offset i. A short
                     ' reply fails the whole read.
-                    If m_bCheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(oCache.Buffer, i, k)) Then
+                    If CheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(oCache.Buffer, i, k)) Then
                         '// Nothing.
                     Else
                         bResult = False
@@ -3386,37 +3386,37 @@ Public Class GNetPlus
            Optional ByVal iStart As Integer = 0) As Boolean
         Dim i As Integer
         Dim bResult As Boolean = False
-        Dim iOffset As Integer
+        Dim iChunkSize As Integer
         Dim oCache As New ByteBuffer
         Dim bSend() As Byte = New Byte(1) {}
         Dim iAddress As Integer
         Dim k As Integer
-        Dim iSize As Integer
+        Dim iChunkStart As Integer
 
         If iRegLen = -1 And Not Value Is Nothing Then iRegLen = Value.Length
 
         If iRegLen > 0 Then
-            iOffset = m_iGNetPlusBufferSize
+            iChunkSize = m_iGNetPlusBufferSize
             ' The chunk must leave room for the 2 address bytes within the device's package limit.
-            If iOffset > (m_iMaxGNetPlusBufferSize - 2) Then iOffset = (m_iMaxGNetPlusBufferSize - 2)
+            If iChunkSize > (m_iMaxGNetPlusBufferSize - 2) Then iChunkSize = (m_iMaxGNetPlusBufferSize - 2)
             ' oCache holds 2 spare bytes followed by the data. Each round writes the address into
             ' the two bytes just before the current chunk and sends them together, so no per-chunk
             ' copy is needed. The bytes overwritten this way belong to the chunk already sent.
             oCache.Append(bSend)
             oCache.Append(Value, iStart, iRegLen)
-            For i = 0 To iRegLen - 1 Step iOffset
+            For i = 0 To iRegLen - 1 Step iChunkSize
                 k = iRegLen - i
-                If k > iOffset Then k = iOffset
+                If k > iChunkSize Then k = iChunkSize
 
                 iAddress = iAddr + i
                 If oCache.GetSize = 0 Then
                     bResult = False
                     Exit For
                 End If
-                iSize = oCache.LBound
-                oCache.Buffer(iSize) = CType((iAddress >> 8) And &HFF, Byte)
-                oCache.Buffer(iSize + 1) = CType(iAddress And &HFF, Byte)
-                bResult = Query(&HA, oCache.Buffer, k + 2, iSize)
+                iChunkStart = oCache.LBound
+                oCache.Buffer(iChunkStart) = CType((iAddress >> 8) And &HFF, Byte)
+                oCache.Buffer(iChunkStart + 1) = CType(iAddress And &HFF, Byte)
+                bResult = Query(&HA, oCache.Buffer, k + 2, iChunkStart)
                 If bResult = False Then
                     Exit For
                 End If
@@ -3424,7 +3424,7 @@ Public Class GNetPlus
                 ' frame sends cache[0..127], the address plus data 0..125. After DumpBuffer(126),
                 ' LBound is 126, cache[126..127] take address iAddr+126, and data 126..251 follow.
                 ' The last frame carries 48 data bytes.
-                oCache.DumpBuffer(iOffset)
+                oCache.DumpBuffer(iChunkSize)
             Next
         Else
             m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_OUTOFSIZE
@@ -3439,7 +3439,7 @@ Public Class GNetPlus
     Public Function GetRecordCount() As Integer
         Dim iResults As Integer = -1
         If Query(&HB) Then
-            m_bCheckLostByte(m_tGNetPlus.oPackage.GNetRevCopyTo(iResults))
+            CheckLostByte(m_tGNetPlus.oPackage.GNetRevCopyTo(iResults))
         End If
         Return iResults
     End Function
@@ -3568,14 +3568,14 @@ Public Class GNetPlus
     Public Function SendGNetCMD(ByVal szCMD As String, Optional ByVal bRxChkSum As Boolean = False, _
            Optional ByVal bTxChkSum As Boolean = False) As String
         Dim bCommand() As Byte
-        Dim iChecksum As Byte
-        Dim bResults As String = Nothing
-        Dim iOffset As Integer
+        Dim bChkSum As Byte
+        Dim szResults As String = Nothing
+        Dim iAttempt As Integer
         Dim bSend() As Byte
         Dim iCommMonitorType As CommMonitorTypeConstants
-        Dim iStartTicket As Integer
-        Dim dwTicket2 As Integer
-        Dim iTicket1 As Integer
+        Dim iLastTimeout As Integer
+        Dim iCheckTimeout As Integer
+        Dim iCount As Integer
 
         m_iBusy += 1
         m_iGNetErrorCode = GNetErrorConstants.IDS_MF_ERR_OK
@@ -3588,16 +3588,16 @@ Public Class GNetPlus
                 m_iGNetCMDMode = m_iGNetCMDMode Or GNetCMDModeConstants.GNetCMD_GNet
                 If bTxChkSum Then
                     bCommand = m_oEncode.GetBytes(szCMD)
-                    iChecksum = GNetChkSum(bCommand)
+                    bChkSum = GNetChkSum(bCommand)
                     ' Hex(256 + sum) always has three digits, so Right(..., 2) keeps a leading
                     ' zero: a sum of &H0A gives "10A", then "0A".
-                    szCMD = Chr(GNet_STX) + szCMD + Strings.Right(Hex(256 + iChecksum), 2) + Chr(GNet_CR)
+                    szCMD = Chr(GNet_STX) + szCMD + Strings.Right(Hex(256 + bChkSum), 2) + Chr(GNet_CR)
                 Else
                     szCMD = Chr(GNet_STX) + szCMD + Chr(GNet_CR)
                 End If
                 bCommand = m_oEncode.GetBytes(szCMD)
                 iCommMonitorType = m_iCommMonitorType
-                For iOffset = 1 To m_iGNetRetry
+                For iAttempt = 1 To m_iGNetRetry
                     m_tGNet.bReceived = False
                     ' Tells the parser whether the reply ends in checksum digits. The parser
                     ' overwrites the field with the check result.
@@ -3627,11 +3627,11 @@ Public Class GNetPlus
                         m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_UNKNOWN
                         m_oLastError = ex
                     End Try
-                    iStartTicket = Environment.TickCount
-                    dwTicket2 = GNetTimeout
-                    iTicket1 = m_iDataReceivedCount
+                    iLastTimeout = Environment.TickCount
+                    iCheckTimeout = GNetTimeout
+                    iCount = m_iDataReceivedCount
                     ' The same silence-based timeout as in Query.
-                    While (Math.Abs(Environment.TickCount - iStartTicket) <= dwTicket2) AndAlso m_bGNet_Cancel = False
+                    While (Math.Abs(Environment.TickCount - iLastTimeout) <= iCheckTimeout) AndAlso m_bGNet_Cancel = False
 
                         Thread.Sleep(1)
 
@@ -3649,9 +3649,9 @@ Public Class GNetPlus
                             m_oLastError = ex
                         End Try
 
-                        If iTicket1 <> m_iDataReceivedCount Then
-                            iStartTicket = Environment.TickCount
-                            iTicket1 = m_iDataReceivedCount
+                        If iCount <> m_iDataReceivedCount Then
+                            iLastTimeout = Environment.TickCount
+                            iCount = m_iDataReceivedCount
                         Else
                             System.Windows.Forms.Application.DoEvents()
                         End If
@@ -3661,28 +3661,28 @@ Public Class GNetPlus
                     If m_bGNet_Cancel Then
                         Exit For
                     End If
-                    If iOffset < m_iGNetRetry Then
+                    If iAttempt < m_iGNetRetry Then
                         System.Threading.Thread.Sleep(50)
                     End If
                 Next
                 '//////////////////////////////////////////////////////////////////////////////////
                 If m_bGNet_Cancel Then
-                    bResults = Nothing
+                    szResults = Nothing
                     m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_USERCANCEL
                 ElseIf m_tGNet.bReceived Then
                     If bRxChkSum Then
                         If m_tGNet.bCheckSum Then
-                            m_tGNet.oPackage.CopyTo(bResults)
+                            m_tGNet.oPackage.CopyTo(szResults)
                         Else
                             m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_GNETCHKERR
                         End If
                     Else
                         '//Don't Cared Checksum.
-                        m_tGNet.oPackage.CopyTo(bResults)
+                        m_tGNet.oPackage.CopyTo(szResults)
                     End If
                     If bRxChkSum And m_tGNet.bCheckSum = False Then
                     Else
-                        m_tGNet.oPackage.CopyTo(bResults)
+                        m_tGNet.oPackage.CopyTo(szResults)
                     End If
                 ElseIf m_oSerialPort.IsOpen Then
                     m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_TIMEOUT
@@ -3698,7 +3698,7 @@ Public Class GNetPlus
             m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_PORTCLOSE
         End If
         m_iBusy -= 1
-        Return bResults
+        Return szResults
     End Function
 
     ''' <summary>
@@ -4078,16 +4078,16 @@ Public Class GNetPlus
     <System.Diagnostics.DebuggerNonUserCodeAttribute()> _
     Private Sub m_oWinMsg_WindowProc(ByRef oMsg As Message) Handles m_oWinMsg.WindowProc
         If oMsg.Msg = clsWinMsg.WM_GNET_EVENT Then
-            Dim iCeventParam As Integer
+            Dim iCommEvent As Integer
             Dim iMsgParam As IntPtr
 
             iMsgParam = oMsg.WParam
-            iCeventParam = iMsgParam.ToInt32
-            Select Case iCeventParam
+            iCommEvent = iMsgParam.ToInt32
+            Select Case iCommEvent
                 Case CommEventConstants.comEvReceive
                     OnDataReceive()
                 Case Else
-                    m_iCommEvent = CType(iCeventParam, CommEventConstants)
+                    m_iCommEvent = CType(iCommEvent, CommEventConstants)
                     RaiseEvent OnComm()
             End Select
         ElseIf oMsg.Msg = clsWinMsg.WM_GNET_POST_EVENT Then
