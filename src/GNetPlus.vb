@@ -1211,7 +1211,7 @@ Public Class GNetPlus
                     .OpenSubKey("SYSTEM\CurrentControlSet\Services")
                     If Not oRegKey Is Nothing Then
                         Try
-                            szServices = CType(oRegKey.GetSubKeyNames, String())
+                            szServices = oRegKey.GetSubKeyNames
                         Catch ex As Exception
                         End Try
                     End If
@@ -2158,10 +2158,7 @@ Public Class GNetPlus
         '// Enables/Disables Data Terminal Ready signal.
         '//////////////////////////////////////////////////////////////////////////////////////////////
         Get
-            Dim bResults As Boolean = False
-
-            bResults = m_oSerialPort.DtrEnable
-            Return bResults
+            Return m_oSerialPort.DtrEnable
         End Get
         Set(ByVal Value As Boolean)
             m_oLastError = Nothing
@@ -2212,13 +2209,11 @@ Public Class GNetPlus
             Return m_oRxBuffer.GetSize
         End Get
         Set(ByVal Value As Integer)
-            Dim oSerialPort As SerialPort = m_oSerialPort
-
             Try
                 ' Only 0 has an effect; it clears both the driver buffer and the local input.
                 If Value = 0 Then
-                    If oSerialPort.IsOpen Then
-                        oSerialPort.DiscardInBuffer()
+                    If m_oSerialPort.IsOpen Then
+                        m_oSerialPort.DiscardInBuffer()
                     Else
                         m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_PORTCLOSE
                         m_oLastError = Nothing
@@ -2229,7 +2224,6 @@ Public Class GNetPlus
                 m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_UNKNOWN
                 m_oLastError = ex
             End Try
-            oSerialPort = Nothing
         End Set
     End Property
 
@@ -2356,11 +2350,10 @@ Public Class GNetPlus
             Return m_oSerialPort.BytesToWrite
         End Get
         Set(ByVal Value As Integer)
-            Dim oSerialPort As SerialPort = m_oSerialPort
             Try
                 If Value = 0 Then
-                    If oSerialPort.IsOpen Then
-                        oSerialPort.DiscardOutBuffer()
+                    If m_oSerialPort.IsOpen Then
+                        m_oSerialPort.DiscardOutBuffer()
                     Else
                         m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_PORTCLOSE
                         m_oLastError = Nothing
@@ -2370,7 +2363,6 @@ Public Class GNetPlus
                 m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_UNKNOWN
                 m_oLastError = ex
             End Try
-            oSerialPort = Nothing
         End Set
     End Property
 
@@ -2526,10 +2518,7 @@ Public Class GNetPlus
         '// Enables/Disables Request To Send signal.
         '//////////////////////////////////////////////////////////////////////////////////////////////
         Get
-            Dim bResults As Boolean = False
-
-            bResults = m_oSerialPort.RtsEnable
-            Return bResults
+            Return m_oSerialPort.RtsEnable
         End Get
         Set(ByVal Value As Boolean)
             m_oLastError = Nothing
@@ -2551,10 +2540,8 @@ Public Class GNetPlus
         '//////////////////////////////////////////////////////////////////////////////////////////////
         Get
             Dim sbSettings As StringBuilder
-            Dim bResults As Boolean
 
             sbSettings = New StringBuilder
-            bResults = False
             With m_oSerialPort
                 sbSettings.Append(.BaudRate)
                 Select Case .Parity
@@ -2563,13 +2550,11 @@ Public Class GNetPlus
                     Case Parity.Mark
                         sbSettings.Append(",M,")
                     Case Parity.None
-                        sbSettings = sbSettings.Append(",N,")
+                        sbSettings.Append(",N,")
                     Case Parity.Odd
-                        sbSettings = sbSettings.Append(",O,")
+                        sbSettings.Append(",O,")
                     Case Parity.Space
-                        sbSettings = sbSettings.Append(",S,")
-                    Case Else
-                        bResults = True
+                        sbSettings.Append(",S,")
                 End Select
                 sbSettings.Append(.DataBits)
                 Select Case .StopBits
@@ -2579,8 +2564,6 @@ Public Class GNetPlus
                         sbSettings.Append(",1.5")
                     Case StopBits.Two
                         sbSettings.Append(",2")
-                    Case Else
-                        bResults = True
                 End Select
             End With
             Return sbSettings.ToString()
@@ -2646,7 +2629,6 @@ Public Class GNetPlus
         End Get
         Set(ByVal Value As Integer)
             ' Nothing for this version
-            Dim b As Integer = Value
         End Set
     End Property
 
@@ -2894,8 +2876,8 @@ Public Class GNetPlus
                 ' CRC low. The GNETPACKAGE_ indexes are shifted by one for the SOH.
                 ReDim bQuery(5 + iLength)
                 bQuery(GNETPACKAGE_ADDR) = GNet_SOH
-                bQuery(GNETPACKAGE_ADDR + 1) = CType(m_bCurAddr, Byte)
-                bQuery(GNETPACKAGE_FUNCTION + 1) = CType(bFunction, Byte)
+                bQuery(GNETPACKAGE_ADDR + 1) = m_bCurAddr
+                bQuery(GNETPACKAGE_FUNCTION + 1) = bFunction
                 bQuery(GNETPACKAGE_LENGTH + 1) = CByte(iLength)
                 If iLength > 0 Then
                     Array.Copy(Params, iStart, bQuery, GNETPACKAGE_DATA + 1, iLength)
@@ -4079,10 +4061,8 @@ Public Class GNetPlus
     Private Sub m_oWinMsg_WindowProc(ByRef oMsg As Message) Handles m_oWinMsg.WindowProc
         If oMsg.Msg = clsWinMsg.WM_GNET_EVENT Then
             Dim iCommEvent As Integer
-            Dim iMsgParam As IntPtr
 
-            iMsgParam = oMsg.WParam
-            iCommEvent = iMsgParam.ToInt32
+            iCommEvent = oMsg.WParam.ToInt32
             Select Case iCommEvent
                 Case CommEventConstants.comEvReceive
                     OnDataReceive()
