@@ -556,7 +556,7 @@ Public Class GNetPlus
 
             iSize = GetSize()
             ' Frame size minus the 5 overhead bytes gives the data length.
-            If iSize > 5 Then iSize -= 5
+            If iSize > GNETPACKAGE_NODATASIZE Then iSize -= GNETPACKAGE_NODATASIZE
             Value = Nothing
             If iSize > 0 Then
                 Dim bTemp(iSize - 1) As Byte
@@ -641,7 +641,7 @@ Public Class GNetPlus
 
             If Value Is Nothing Then
                 iSize = GetSize()
-                If iSize > 5 Then iSize -= 5
+                If iSize > GNETPACKAGE_NODATASIZE Then iSize -= GNETPACKAGE_NODATASIZE
                 If iSize > 0 Then ReDim Value(iSize - 1)
             Else
                 iSize = Value.Length
@@ -658,12 +658,12 @@ Public Class GNetPlus
                 ' With N data bytes UBound is N + 4, so this test passes only for iLength up to N.
                 ' Otherwise the N bytes present are copied, LostByte stays set and False is
                 ' returned.
-                If (3 + iLength) < iUBound Then
-                    Array.Copy(Buffer, 3, Value, iStart, iLength)
+                If (GNETPACKAGE_DATA + iLength) < iUBound Then
+                    Array.Copy(Buffer, GNETPACKAGE_DATA, Value, iStart, iLength)
                     m_bLostByte = False
                     bRet = True
                 ElseIf iUBound >= 5 Then
-                    Array.Copy(Buffer, 3, Value, iStart, (iUBound - 3 - 1))
+                    Array.Copy(Buffer, GNETPACKAGE_DATA, Value, iStart, (iUBound - GNETPACKAGE_DATA - 1))
                 End If
             ElseIf iLength = 0 Then
                 m_bLostByte = False
@@ -682,7 +682,7 @@ Public Class GNetPlus
             Dim iSize As Integer
             Dim bRet As Boolean = False
             bRet = GNetCopyTo(Value, iStart, iLength)
-            iSize = Buffer(2) - iStart
+            iSize = Buffer(GNETPACKAGE_LENGTH) - iStart
             If iSize > 1 Then
                 Array.Reverse(Value, iStart, iSize)
             End If
@@ -694,7 +694,7 @@ Public Class GNetPlus
             Dim bRet As Boolean
 
             iSize = GetSize()
-            If iSize > 5 Then iSize -= 5
+            If iSize > GNETPACKAGE_NODATASIZE Then iSize -= GNETPACKAGE_NODATASIZE
             Value = Nothing
             If iSize > 0 Then
                 Dim bTemp(iSize - 1) As Byte
@@ -3526,17 +3526,18 @@ Public Class GNetPlus
             szPortDevice = szDevice.Replace(":", "")
             iPortNumber = Convert.ToInt32(szPortDevice.Substring(3))
 
-            ' PostEvent kind 1 is OnPortEvent. Its parameter is 1 for comEvPlugin, 2 for
-            ' comEvRemoveClosed and 0 for comEvRemove.
             If iAction = clsWinMsg.DeviceChangeConstants.DBT_DEVICEARRIVAL Then
-                PostEvent(1, 1, Format(iPortNumber, "COM0"))
+                PostEvent(clsPostEvent.PostEventConstants.OnPortEvent, _
+                    CommPortEventConstants.comEvPlugin, Format(iPortNumber, "COM0"))
             ElseIf iAction = clsWinMsg.DeviceChangeConstants.DBT_DEVICEREMOVECOMPLETE Then
                 ' Removing the open port closes it first and reports comEvRemoveClosed.
                 If PortOpen And CommPort = CShort(iPortNumber) Then
                     PortOpen = False
-                    PostEvent(1, 2, Format(iPortNumber, "COM0"))
+                    PostEvent(clsPostEvent.PostEventConstants.OnPortEvent, _
+                        CommPortEventConstants.comEvRemoveClosed, Format(iPortNumber, "COM0"))
                 Else
-                    PostEvent(1, 0, Format(iPortNumber, "COM0"))
+                    PostEvent(clsPostEvent.PostEventConstants.OnPortEvent, _
+                        CommPortEventConstants.comEvRemove, Format(iPortNumber, "COM0"))
                 End If
             End If
         End If
@@ -3890,17 +3891,17 @@ Public Class GNetPlus
                                 iPackSize = m_oGNetBuffer.GetSize
                                 ' The length byte sits at index 2, so nothing can be judged before
                                 ' three bytes are in.
-                                If iPackSize > 2 Then
+                                If iPackSize > GNETPACKAGE_LENGTH Then
                                     '// 符合最低要求
-                                    iDataLen = m_oGNetBuffer.Buffer(2)
+                                    iDataLen = m_oGNetBuffer.Buffer(GNETPACKAGE_LENGTH)
 
                                     ' A frame is complete at length + 5 bytes. For length 2 it is
                                     ' complete at 7 bytes, with the CRC at indexes 5 and 6.
-                                    If iPackSize >= (iDataLen + 5) Then
+                                    If iPackSize >= (iDataLen + GNETPACKAGE_NODATASIZE) Then
                                         ' The CRC arrives high byte first, unlike the multi-byte
                                         ' data values read through BitConverter.
-                                        iCRC16 = (((CInt(m_oGNetBuffer.Buffer(3 + iDataLen))) << 8) + _
-                                        m_oGNetBuffer.Buffer(iDataLen + 3 + 1))
+                                        iCRC16 = (((CInt(m_oGNetBuffer.Buffer(GNETPACKAGE_DATA + iDataLen))) << 8) + _
+                                        m_oGNetBuffer.Buffer(iDataLen + GNETPACKAGE_DATA + 1))
                                         bIsCRCOK = False
                                         ' The CRC covers every byte except the last two, that is,
                                         ' the address through the data.
@@ -3911,7 +3912,7 @@ Public Class GNetPlus
                                         ' reply, so it never ends a waiting Query. Its code is
                                         ' read from the data field (up to 4 bytes, machine order)
                                         ' and posted only when the CRC matches.
-                                        If (m_oGNetBuffer.Buffer(1) = GNet_EVN) Then
+                                        If (m_oGNetBuffer.Buffer(GNETPACKAGE_FUNCTION) = GNet_EVN) Then
                                             '// Event
                                             If bIsCRCOK Then
                                                 m_oGNetBuffer.GNetCopyTo(iEventCode)
